@@ -7,7 +7,7 @@ using Microsoft.VisualBasic;
 
 namespace Up2date4
 {
-    static class Module1
+    public static class Module1
     {
 
         static agenconfigurationClass AgentConfiguration;

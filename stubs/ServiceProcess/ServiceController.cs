@@ -43,9 +43,12 @@ namespace System.ServiceProcess
             return null;
         }
 
+        // Writes a new file and renames it over the old one, so that another process never reads it half written.
         internal static void Write(string file, ServiceControllerStatus status, string program)
         {
-            File.WriteAllLines(file, new[] { "Status=" + (int)status, "Path=" + program });
+            string next = file + "." + Process.GetCurrentProcess().Id + ".new";
+            File.WriteAllLines(next, new[] { "Status=" + (int)status, "Path=" + program });
+            if (File.Exists(file)) File.Replace(next, file, null); else File.Move(next, file);
         }
 
         internal static void SetStatus(string file, ServiceControllerStatus status)
