@@ -302,7 +302,7 @@ Public Class Form1
         Try
             If File.Exists(Apppath + "/agentconfiguration.xml") Then
                 Dim AgentXMLSerialize As New XmlSerializer(GetType(agenconfigurationClass))
-                Dim TextReader As New FileStream(Apppath + "/agentconfiguration.xml", FileMode.Open)
+                Dim TextReader As New MemoryStream(File.ReadAllBytes(Apppath + "/agentconfiguration.xml"))
                 Dim TmpAgentobject As agenconfigurationClass = AgentXMLSerialize.Deserialize(TextReader)
                 AgentConfiguration = TmpAgentobject
                 TextReader.Close()
@@ -460,7 +460,7 @@ Public Class Form1
         Try
             ' A non-Nothing process only means the installer started, not that installation
             ' finished.
-            Dim Process = System.Diagnostics.Process.Start(Apppath + "\FendeZa2.exe", "-i")
+            Dim Process = System.Diagnostics.Process.Start(Apppath + "/FendeZa2.exe", "-i")
             If IsNothing(Process) = False Then
                 Return True
             Else
