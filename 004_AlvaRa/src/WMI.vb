@@ -504,6 +504,10 @@ Public Module WMI
                                 If snmpconf.MonAgentType = FGGeneral.MonitorAgentType.PowerShellAgent Then
                                     MonitorPowershell_WindowsDHCP(snmpconf, statTimeUTC)
                                 End If
+                            Case FGGeneral.MonitorType.FG_DHCPFailoverStatus
+                                If snmpconf.MonAgentType = FGGeneral.MonitorAgentType.PowerShellAgent Then
+                                    MonitorPowershell_WindowsDHCPFailoverStatus(snmpconf, statTimeUTC)
+                                End If
                             Case Else
 
                         End Select
