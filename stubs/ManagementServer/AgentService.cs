@@ -1,6 +1,7 @@
 // Stand-in for the management server's side of the agent's service contract (IAgentService of
-// FendeZa2.exe): gives out the monitors and interfaces it was given and its own clock, and writes
-// one line for every other call, the operation's name and its arguments.
+// FendeZa2.exe): gives out the monitors and interfaces it was given and its own clock, keeps the
+// monitors the agent updates, and writes one line for every other call, the operation's name and
+// its arguments.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -46,14 +47,33 @@ namespace ManagementServer
         }
 
         public DateTime AgentGetServerTime() { return DateTime.Now; }
-        public SnmpMonitorList Agent_getAllLoadedMonitors(string DeviceID, string AgentIP) { return monitors; }
+
+        // A copy, as a reply over the wire is: the agent's pass goes through it while its updates come in.
+        public SnmpMonitorList Agent_getAllLoadedMonitors(string DeviceID, string AgentIP)
+        {
+            var list = new SnmpMonitorList();
+            lock (monitors) list.AddRange(monitors);
+            return list;
+        }
+
         public List<SNMP_InterfaceTraffic> Agent_getAllLoadedInterfaces(string DeviceID, string AgentIP) { return interfaces; }
 
         public void AgentImAlive(string DeviceID, string AgentIP) { Write("AgentImAlive", DeviceID, AgentIP); }
         public void AgentSendResponseTime(string DeviceID, string AgentIP, int ResponseTime) { Write("AgentSendResponseTime", DeviceID, AgentIP, ResponseTime); }
         public void AgentPerfCPU(string DeviceID, string AgentIP, long StatTime, int CPU) { Write("AgentPerfCPU", DeviceID, AgentIP, StatTime, CPU); }
         public void AgentPerfMemory(string DeviceID, string AgentIP, long StatTime, long Used, long Free) { Write("AgentPerfMemory", DeviceID, AgentIP, StatTime, Used, Free); }
-        public void Agent_UpdateMonitorStatus(string DeviceID, string AgentIP, SNMPMonitorConfiguration Monitor) { Write("Agent_UpdateMonitorStatus", DeviceID, AgentIP, Monitor); }
+
+        // Keeps the monitor it is sent in place of the one with its MonitorID, so the next pass gets
+        // it back with its state, as a management server keeps it.
+        public void Agent_UpdateMonitorStatus(string DeviceID, string AgentIP, SNMPMonitorConfiguration Monitor)
+        {
+            Write("Agent_UpdateMonitorStatus", DeviceID, AgentIP, Monitor);
+            lock (monitors)
+            {
+                int index = monitors.FindIndex(m => Monitor != null && m.MonitorID == Monitor.MonitorID);
+                if (index >= 0) monitors[index] = Monitor;
+            }
+        }
 
         public void Agent_AddMonitorData(string DeviceID, long Device, long UTCTime, int MonitorID, double Value, string Text, int Loss, int ResponseTime)
         { Write("Agent_AddMonitorData", DeviceID, Device, UTCTime, MonitorID, Value, Text, Loss, ResponseTime); }
