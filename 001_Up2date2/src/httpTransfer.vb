@@ -48,43 +48,47 @@ Public Class HTTP_Transferclass
 
                     myRequest = WebRequest.Create(tmp_string)
                     myRequest.Timeout = 10000
-                    Dim myResponse As WebResponse = myRequest.GetResponse
-
                     Console.WriteLine("Retrieving : " & myFile.RealFilename)
                     Dim targetPath As String = GetTargetPath(myFile.RealFilename)
-                    Dim FileStreamRecv As New FileStream(targetPath, FileMode.Create)
+                    ' The download goes to a file beside the target, which replaces it only once its checksum is right.
+                    Dim downloadPath As String = targetPath & ".download"
+                    Using myResponse As WebResponse = myRequest.GetResponse, FileStreamRecv As New FileStream(downloadPath, FileMode.Create)
 
-                    Dim respStream As Stream = myResponse.GetResponseStream
+                        Dim respStream As Stream = myResponse.GetResponseStream
 
-                    Dim m_oReader As BinaryReader
-                    Dim m_oWriter As BinaryWriter
-                    Dim bytInput As Byte
+                        Dim m_oReader As BinaryReader
+                        Dim m_oWriter As BinaryWriter
+                        Dim bytInput As Byte
 
-                    m_oReader = New BinaryReader(respStream)
-                    m_oWriter = New BinaryWriter(FileStreamRecv)
+                        m_oReader = New BinaryReader(respStream)
+                        m_oWriter = New BinaryWriter(FileStreamRecv)
 
-                    While True
-                        Try
-                            bytInput = m_oReader.ReadByte
-                        Catch ex As Exception
-                            Exit While
-                        End Try
-                        m_oWriter.Write(bytInput)
-                    End While
+                        While True
+                            Try
+                                bytInput = m_oReader.ReadByte
+                            Catch ex As Exception
+                                Exit While
+                            End Try
+                            m_oWriter.Write(bytInput)
+                        End While
 
-                    m_oReader.Close()
-                    m_oWriter.Close()
+                        m_oReader.Close()
+                        m_oWriter.Close()
 
-                    FileStreamRecv.Close()
+                        FileStreamRecv.Close()
+                    End Using
 
                     Console.WriteLine(" : " & myFile.RealFilename & " Retrieved")
                     Console.WriteLine("Retrieving : Checking MD5 checksum")
-                    Dim valMD5 As String = Module1.ComputeMD5(targetPath)
+                    Dim valMD5 As String = Module1.ComputeMD5(downloadPath)
 
                     If valMD5.Equals(myFile.FileMD5) = False Then
                         Console.WriteLine("Error in file checksum, MD5 is not true")
+                        File.Delete(downloadPath)
                         Return (False)
                     Else
+                        File.Copy(downloadPath, targetPath, True)
+                        File.Delete(downloadPath)
                         Console.WriteLine(" checksum for file is OK !!!")
                     End If
 

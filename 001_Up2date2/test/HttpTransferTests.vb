@@ -88,9 +88,11 @@ Public Class HttpTransferTests
     End Sub
 
     <Fact>
-    Public Sub GetFiles_FalseOnAChecksumMismatch()
+    Public Sub GetFiles_FalseOnAChecksumMismatchAndTheOldFileStays()
         Publish("agent2.dll", "0BAD")
+        IO.File.WriteAllText(Path.Combine(work, "agent2.dll"), "old agent")
         Assert.False(transfer.getFiles(url, work, transfer.get_fileList(url)))
+        Assert.Equal("old agent", IO.File.ReadAllText(Path.Combine(work, "agent2.dll")))
     End Sub
 
     <Fact>

@@ -62,42 +62,48 @@ namespace Up2date4
                         Console.Write("Retrieving From : " + updatefile);
                         WebRequest webRequest = WebRequest.Create(updatefile);
                         webRequest.Timeout = 10000;
-                        WebResponse webResponse = webRequest.GetResponse();
-                        
-                        Console.WriteLine("Retrieving : " + item.RealFilename);
-                        FileStream writer = new FileStream(targetPath, FileMode.Create);
-                        Stream resstream = webResponse.GetResponseStream();
-                        BinaryReader reader = new BinaryReader(resstream);
-                        BinaryWriter bwriter = new BinaryWriter(writer);
-
-                        bool bytegood = true;
-                        while (bytegood)
+                        // The download goes to a file beside the target, which replaces it only once its checksum is right.
+                        string downloadPath = targetPath + ".download";
+                        using (WebResponse webResponse = webRequest.GetResponse())
+                        using (FileStream writer = new FileStream(downloadPath, FileMode.Create))
                         {
-                            try
-                            {
-                                byte b = reader.ReadByte();
-                                bwriter.Write(b);
-                            }
-                            catch (Exception ex)
-                            {
-                                bytegood = false;
-                            }
-                        }
+                            Console.WriteLine("Retrieving : " + item.RealFilename);
+                            Stream resstream = webResponse.GetResponseStream();
+                            BinaryReader reader = new BinaryReader(resstream);
+                            BinaryWriter bwriter = new BinaryWriter(writer);
 
-                        reader.Close();
-                        bwriter.Close();
-                        writer.Close();
+                            bool bytegood = true;
+                            while (bytegood)
+                            {
+                                try
+                                {
+                                    byte b = reader.ReadByte();
+                                    bwriter.Write(b);
+                                }
+                                catch (Exception ex)
+                                {
+                                    bytegood = false;
+                                }
+                            }
+
+                            reader.Close();
+                            bwriter.Close();
+                            writer.Close();
+                        }
                         Console.WriteLine(item.FileName + " : " + item.RealFilename + " Retrieved");
 
                         Console.WriteLine("Retrieving : Checking MD5 checksum");
-                        if (!Module1.ComputeMD5(targetPath).Equals(item.FileMD5))
+                        if (!Module1.ComputeMD5(downloadPath).Equals(item.FileMD5))
                         {
                             Console.WriteLine("Error in file checksum, MD5 is not true");
+                            File.Delete(downloadPath);
                             returnValue = false;
                             return returnValue;
                         }
                         else
                         {
+                            File.Copy(downloadPath, targetPath, true);
+                            File.Delete(downloadPath);
                             Console.WriteLine(" checksum for file is OK !!!");
                         }
                     }

@@ -11,7 +11,7 @@ namespace Up2date4
     {
 
         static agenconfigurationClass AgentConfiguration;
-        public static string EvteLin_SWB_AGT_Updatepath = "http://www.updates.example/update/swb_agent/2/";
+        public static string EvteLin_SWB_AGT_Updatepath = "https://www.updates.example/update/swb_agent/2/";
         static HTTP_Transferclass newHttp = new HTTP_Transferclass();
         static FileList Filelist = new FileList();
 

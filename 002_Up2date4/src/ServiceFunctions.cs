@@ -56,6 +56,8 @@ namespace Up2date4
             {
                 returnValue = false;
             }
+            ServiceTimer.Stop();
+            ServiceTimer.Elapsed -= ServiceTimer_Elapsed;
             return returnValue;
         }
 
@@ -70,7 +72,7 @@ namespace Up2date4
                 if (serviceobj.Status == ServiceControllerStatus.Stopped)
                 {
                     serviceobj.Start();
-                    serviceobj.WaitForStatus(ServiceControllerStatus.Running);
+                    serviceobj.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(30));
                     returnValue = true;
                 }
                 else

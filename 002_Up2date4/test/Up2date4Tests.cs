@@ -11,10 +11,15 @@ using Xunit;
 
 namespace Up2date4.Tests
 {
-    // NSWinAgent for the tests: the service manager runs this program; it logs its starts and stops.
+    // NSWinAgent for the tests: the service manager runs this program; it logs its starts and stops,
+    // and fails to start while AGENT_START_FAILS is set.
     public class Agent : ServiceBase
     {
-        protected override void OnStart(string[] args) { Console.WriteLine("OnStart"); }
+        protected override void OnStart(string[] args)
+        {
+            Console.WriteLine("OnStart");
+            if (Environment.GetEnvironmentVariable("AGENT_START_FAILS") != null) throw new InvalidOperationException("start failed");
+        }
         protected override void OnStop() { Console.WriteLine("OnStop"); }
         public static void Main() { Run(new Agent { ServiceName = "NSWinAgent" }); }
     }
@@ -55,6 +60,7 @@ namespace Up2date4.Tests
 
         public void Dispose()
         {
+            Environment.SetEnvironmentVariable("AGENT_START_FAILS", null);
             listener.Close();
             using (var agent = new ServiceController("NSWinAgent"))
                 try { agent.Stop(); agent.WaitForStatus(ServiceControllerStatus.Stopped); } catch (InvalidOperationException) { }
@@ -110,11 +116,27 @@ namespace Up2date4.Tests
         {
             Configure();
             Publish("0BAD");
+            File.WriteAllText(Path.Combine(work, "agent.dll"), "old agent");
             InstallAndStartAgent();
             string output = RunMain();
             Assert.Contains("Error in file checksum, MD5 is not true", output);
             Assert.Contains("Updating failed with errors", output);
+            Assert.Equal("old agent", File.ReadAllText(Path.Combine(work, "agent.dll")));
             Assert.Equal("OnStart OnStop OnStart ", AgentLog);
+        }
+
+        [Fact]
+        public void Main_EndsWhenTheServiceFailsToStartAgain()
+        {
+            Configure();
+            Publish();
+            InstallAndStartAgent();
+            Environment.SetEnvironmentVariable("AGENT_START_FAILS", "1");
+            string output = null;
+            var main = new Thread(() => output = RunMain()) { IsBackground = true };
+            main.Start();
+            Assert.True(main.Join(60000));
+            Assert.Contains("Failed to start service after update", output);
         }
 
         [Fact]

@@ -18,7 +18,8 @@ namespace System.ServiceProcess
         }
 
         // Runs the first service: OnStart, then Running until the controller asks it to stop,
-        // then OnStop and Stopped. A service that is not installed is refused.
+        // then OnStop and Stopped; Stopped at once when OnStart throws. A service that is not
+        // installed is refused.
         public static void Run(ServiceBase[] services)
         {
             ServiceBase service = services[0];
@@ -28,7 +29,17 @@ namespace System.ServiceProcess
                 Console.Error.WriteLine("Cannot start service " + service.ServiceName + ": it is not installed.");
                 return;
             }
-            service.OnStart(new string[0]);
+            try
+            {
+                service.OnStart(new string[0]);
+            }
+            catch (Exception ex)
+            {
+                // A service whose start fails falls back to Stopped, as Windows's service manager does.
+                Console.Error.WriteLine("Service " + service.ServiceName + " failed to start: " + ex.Message);
+                ServiceStore.SetStatus(file, ServiceControllerStatus.Stopped);
+                return;
+            }
             ServiceStore.SetStatus(file, ServiceControllerStatus.Running);
             while (ServiceStore.Read(file, "Status") != ((int)ServiceControllerStatus.StopPending).ToString()) Thread.Sleep(250);
             service.OnStop();

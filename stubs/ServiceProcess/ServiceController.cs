@@ -125,6 +125,17 @@ namespace System.ServiceProcess
             while (Status != desiredStatus) Thread.Sleep(250);
         }
 
+        // As on Windows, throws when the status is not reached in time.
+        public void WaitForStatus(ServiceControllerStatus desiredStatus, TimeSpan timeout)
+        {
+            DateTime until = DateTime.Now + timeout;
+            while (Status != desiredStatus)
+            {
+                if (DateTime.Now > until) throw new TimeoutException("Time out has expired and the operation has not been completed.");
+                Thread.Sleep(250);
+            }
+        }
+
         public void Dispose() { }
     }
 }
