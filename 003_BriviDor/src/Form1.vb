@@ -24,8 +24,11 @@ Public Class Form1
     Private Sub cmdSaveAndRestart_Click(sender As Object, e As EventArgs) Handles cmdSaveAndRestart.Click
         Try
             If ServiceInstalled = False Then
-                ' The configuration file is written before the installer is launched.
-                UpdateAgentConfiguration()
+                ' The configuration file is written before the installer is launched, which a failed save stops.
+                If UpdateAgentConfiguration() = False Then
+                    UpdateLabelStatus("Failed to save configuration")
+                    Exit Sub
+                End If
                 ' This runs on a worker thread so the one-second waits do not freeze the form.
                 ' That is why every UI change in InstallWindowsAgentService goes through the
                 ' Invoke helpers.
@@ -181,8 +184,9 @@ Public Class Form1
 
             Me.txtAgentID.Text = AgentConfiguration.DeviceID
 
+            ' Only an IPv4 address fills the four octet boxes; an empty or IPv6 address leaves them.
             Dim IP As String() = Split(Me.AgentConfiguration.AgentIP, ".")
-            Me.IPAgent.setIPaddress(IP(0), IP(1), IP(2), IP(3))
+            If IP.Length = 4 Then Me.IPAgent.setIPaddress(IP(0), IP(1), IP(2), IP(3))
             Me.txtManagementServer.Text = AgentConfiguration.ManagementServer
             Me.chkEventlogMonitoring.Checked = AgentConfiguration.CollectEventlog
             Me.chkMonitors.Checked = AgentConfiguration.CollectMonitors
@@ -195,17 +199,21 @@ Public Class Form1
                 AgentConfiguration.AgentUpdateURL = ""
             End If
 
-            ' ChangedSettings is cleared last because setting the checkboxes above raises their
+            ' ChangedSettings is cleared after the checkboxes because setting them above raises their
             ' CheckedChanged handlers, which set it to True.
             Me.CheckServiceInstallationState()
             ChangedSettings = False
+            ' The timeouts come last: a stored value outside the controls' 1 to 300 seconds throws
+            ' and leaves them at their designer values.
+            Me.NumericConnectoinTimeout.Value = AgentConfiguration.ConnectionTimeout
+            Me.NumericReconnectTimer.Value = AgentConfiguration.ReconnectTime
         Catch ex As Exception
 
         End Try
 
     End Sub
 
-    Private Sub UpdateAgentConfiguration()
+    Private Function UpdateAgentConfiguration() As Boolean
         Try
 
             AgentConfiguration.DeviceID = txtAgentID.Text
@@ -220,11 +228,13 @@ Public Class Form1
 
             If SaveConfiguration() Then
             Else
-                Exit Sub
+                Return False
             End If
         Catch ex As Exception
+            Return False
         End Try
-    End Sub
+        Return True
+    End Function
 
     Public Sub CheckServiceInstallationState()
         Try
@@ -442,7 +452,7 @@ Public Class Form1
             ' whether it is already Running.
             If ServiceCtl.Status = ServiceControllerStatus.Stopped Then
                 ServiceCtl.Start()
-                ServiceCtl.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running)
+                ServiceCtl.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
             End If
 
             If ServiceCtl.Status = ServiceControllerStatus.Running Then

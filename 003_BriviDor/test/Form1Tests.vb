@@ -111,7 +111,18 @@ Public Class Form1Tests
         Assert.Equal("http://localhost:8080/update/", Field(Of TextBox)(F, "txtAgentUpdateURL").Text)
         Assert.False(Field(Of CheckBox)(F, "chkEventlogMonitoring").Checked)
         Assert.True(Field(Of CheckBox)(F, "chkMonitors").Checked)
+        Assert.Equal(20D, Field(Of NumericUpDown)(F, "NumericConnectoinTimeout").Value)
+        Assert.Equal(60D, Field(Of NumericUpDown)(F, "NumericReconnectTimer").Value)
         Assert.False(F.ChangedSettings)
+
+        ' An agent address that is not IPv4 leaves the octet boxes, and the rest is still shown.
+        Dim IPv6 As BriviDor.agenconfigurationClass = Sample()
+        IPv6.AgentIP = "fe80::1"
+        WriteConfig(IPv6)
+        F = Open()
+        Assert.Equal("localhost", Field(Of TextBox)(F, "txtManagementServer").Text)
+        Assert.Equal("http://localhost:8080/update/", Field(Of TextBox)(F, "txtAgentUpdateURL").Text)
+        Assert.Equal("Install Service", Field(Of Button)(F, "cmdSaveAndRestart").Text)
     End Sub
 
     <Fact>
@@ -211,6 +222,19 @@ Public Class Form1Tests
         Assert.Equal("Service Stopped", Field(Of Label)(F, "lblStatus").Text)
         Assert.Equal("Save and restart", Field(Of Button)(F, "cmdSaveAndRestart").Text)
         Assert.Equal("Service not Installed", F.CheckService("NoSuchAgent"))
+    End Sub
+
+    <Fact>
+    Public Sub StartServiceGivesUpOnAServiceThatNeverRuns()
+        ' NSWinAgent registered where no program is, so its start never gets past Start Pending.
+        RegisterAgent()
+        Dim F As BriviDor.Form1 = Open()
+        Dim Started As Boolean = True
+        Dim Start As New Threading.Thread(Sub() Started = F.StartService("NSWinAgent")) With {.IsBackground = True}
+        Start.Start()
+        Assert.True(Start.Join(60000))
+        Assert.False(Started)
+        Call New ServiceInstaller With {.ServiceName = "NSWinAgent"}.Uninstall(Nothing)
     End Sub
 
     <Fact>
