@@ -121,7 +121,7 @@ Module PowerShell
 							'Use Domain Name with no Defined Authentication
 					End Select
 
-					Powershellcollection = QueryPowerShellRemote(Host, Cred.Username, Cred.Password, QueryString, Snapins, Authentication)
+					Powershellcollection = QueryPowerShellRemote(Host, domainUserName, Cred.Password, QueryString, Snapins, Authentication)
 
 				Else
 

@@ -105,7 +105,7 @@ Module PowerShellMonitors
                 Return result
             End Try
 
-            If IsNothing(PowerShellResult) = False Then
+            If IsNothing(PowerShellResult) = False AndAlso PowerShellResult.Count > 0 Then
 
                 For Each item As PSObject In PowerShellResult
 
@@ -162,7 +162,7 @@ Module PowerShellMonitors
                 Return result
             End Try
 
-            If IsNothing(PowerShellResult) = False Then
+            If IsNothing(PowerShellResult) = False AndAlso PowerShellResult.Count > 0 Then
 
                 For Each item As PSObject In PowerShellResult
 

@@ -143,7 +143,7 @@ Public Module WMI
             If wcfClient.AgentConnected = False Then
                 ' Stops the timer, since -1 is Timeout.Infinite for both due time and period, so
                 ' the next tick cannot re-enter a slow discovery or connect. The connect outcomes
-                ' below re-arm it with Change(10000, reconnectTimerInterval).
+                ' below, and a failure caught at the end, re-arm it with Change(10000, reconnectTimerInterval).
                 reconnectTimer.Change(-1, -1)
                 ' Discovery runs only while ManagementServer is empty. Once a name resolves it is
                 ' stored in the configuration and reused on later ticks. If nothing resolves it is
@@ -242,6 +242,7 @@ Public Module WMI
             wcfClient.AgentConnected = False
 
         Catch ex As Exception
+            reconnectTimer.Change(10000, reconnectTimerInterval)
         End Try
 
     End Sub
@@ -565,6 +566,8 @@ Public Module WMI
 
         Catch ex As ServiceModel.FaultException
             mdConfig.DebugEventlog.WriteEntry("Error in WMI.CMonitorWMI_Interfaces Monitor Fault" + ex.Message, EventLogEntryType.Error, EventLogID.WMI_MonitorWMI_Fault)
+            wcfClient.AgentConnected = False
+        Catch ex As ServiceModel.CommunicationException
             wcfClient.AgentConnected = False
         Catch ex As Exception
         Finally

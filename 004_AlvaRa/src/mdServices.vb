@@ -27,7 +27,7 @@ Module mdServices
         ' Using disposes the controller even when Start or WaitForStatus throws. Those exceptions
         ' are not caught here, so True is returned only on normal completion.
         Using sc As ServiceController = New ServiceController(ServiceName)
-            If Not sc.CanStop Then
+            If sc.Status = ServiceControllerStatus.Stopped Then
                 sc.Start()
                 sc.WaitForStatus(ServiceControllerStatus.Running)
             End If
@@ -41,26 +41,25 @@ Module mdServices
     ''' </summary>
     Public Function StopService(ServiceName As String) As Boolean
         Try
-            Dim sc As ServiceController = New ServiceController(ServiceName)
-            If Not IsNothing(sc) Then
-                If sc.Status = ServiceControllerStatus.Running Then
-                    If sc.CanStop Then
-                        sc.Stop()
-                        ' WaitForStatus without a timeout blocks until the service reports
-                        ' Stopped.
-                        sc.WaitForStatus(ServiceControllerStatus.Stopped)
+            Using sc As ServiceController = New ServiceController(ServiceName)
+                If Not IsNothing(sc) Then
+                    If sc.Status = ServiceControllerStatus.Running Then
+                        If sc.CanStop Then
+                            sc.Stop()
+                            ' WaitForStatus without a timeout blocks until the service reports
+                            ' Stopped.
+                            sc.WaitForStatus(ServiceControllerStatus.Stopped)
+                        Else
+                            sc.Stop()
+                            sc.WaitForStatus(ServiceControllerStatus.Stopped)
+                        End If
                     Else
-                        sc.Stop()
-                        sc.WaitForStatus(ServiceControllerStatus.Stopped)
+                        Return True
                     End If
                 Else
-                    Return True
+                    Return False
                 End If
-            Else
-                Return False
-            End If
-
-
+            End Using
 
             Return True
         Catch ex As Exception

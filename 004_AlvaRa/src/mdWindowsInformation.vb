@@ -103,6 +103,7 @@ Module mdWindowsInformation
                                             Objinstall = SubKeyFull.GetValue("Install")
 
                                             DotNetFrameWorkList.Add(RegVersionNoField)
+                                            SubKeyFull.Close()
 
                                         End If
 
@@ -119,12 +120,14 @@ Module mdWindowsInformation
                             DotNetFrameWorkList.Add(VersionNumber)
 
                         End If
+                        VersionKey.Close()
 
                     End If
 
                 Next
 
             End If
+            RegKey.Close()
 
             Return DotNetFrameWorkList
 

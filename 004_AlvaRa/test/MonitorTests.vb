@@ -145,6 +145,17 @@ Public Class MonitorTests
         Assert.Equal("0", LossSent(2))
         Assert.Equal("Normal", Failover.LastTextValue)
         Assert.Equal(1.0, Failover.LastValue)
+
+        ' A scope the server does not have, and a server with no failover relationship.
+        IO.File.WriteAllText(IO.Path.Combine(Folder, "Get-DhcpServerv4Failover.txt"), "")
+        Dim NoScope = NewMonitor(3, FGGeneral.MonitorType.FG_DHCPUsage, FGGeneral.MonitorAgentType.PowerShellAgent, "10.0.9.0")
+        Dim NoFailover = NewMonitor(4, FGGeneral.MonitorType.FG_DHCPFailoverStatus, FGGeneral.MonitorAgentType.PowerShellAgent, "")
+        RunPass(NoScope, NoFailover)
+
+        Assert.Equal("100", LossSent(3))
+        Assert.Equal("No DHCP Data found for the monitor", NoScope.StatusText)
+        Assert.Equal("100", LossSent(4))
+        Assert.Equal("No DHCP Failover Status found for the monitor", NoFailover.StatusText)
     End Sub
 
     <Fact>

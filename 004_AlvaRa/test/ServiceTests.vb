@@ -148,6 +148,20 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub AFailedDiscoveryStillRetriesOnTheTimer()
+        ' A debug log with no source cannot be written, so discovery's first entry throws.
+        mdConfig.AgentConfiguration.ManagementServer = ""
+        mdConfig.DebugEventlog = New EventLog("Application")
+        WMI.InitReconnectTimer()
+        WMI.StartReconnect(Nothing)
+
+        mdConfig.initDebugEventlog()
+        mdConfig.AgentConfiguration.ManagementServer = "127.0.0.1"
+        StartServer()
+        Assert.True(WaitFor(Function() wcfClient.AgentConnected, 20))
+    End Sub
+
+    <Fact>
     Public Sub DiscoveryWithNoNameResolvingLeavesTheServerEmptyAndDoesNotConnect()
         ' Nothing here resolves EVTELIN-WINAGENT, with or without this machine's DNS suffix.
         mdConfig.AgentConfiguration.ManagementServer = ""
