@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Net
 Imports System.Xml
 Imports System.Xml.Serialization
-Imports Up2date2.FileList
 Public Class HTTP_Transferclass
 
     Function get_fileList(ByVal httpPath As String) As FileList
@@ -38,15 +37,12 @@ Public Class HTTP_Transferclass
 
                 For Each myFile As FileListClass In filelist
 
-                    Dim tmp_string As String
-
-                    tmp_string = myFile.FileUrl
-                    tmp_string = tmp_string & myFile.FileName
-                    Console.Write("Retrieving From : " & tmp_string)
+                    Dim fileUrl As String = myFile.FileUrl & myFile.FileName
+                    Console.Write("Retrieving From : " & fileUrl)
                     'On s'appelle
                     Dim myRequest As WebRequest
 
-                    myRequest = WebRequest.Create(tmp_string)
+                    myRequest = WebRequest.Create(fileUrl)
                     myRequest.Timeout = 10000
                     Console.WriteLine("Retrieving : " & myFile.RealFilename)
                     Dim targetPath As String = GetTargetPath(myFile.RealFilename)
@@ -122,15 +118,11 @@ Public Class HTTP_Transferclass
 
         Try
 
-            Dim result As New FileList
             Dim deserializer As XmlSerializer
 
             deserializer = New XmlSerializer(GetType(FileList))
 
-            Dim objectDeserialised As FileList
-            objectDeserialised = CType(deserializer.Deserialize(data), FileList)
-
-            result = objectDeserialised
+            Dim result As FileList = CType(deserializer.Deserialize(data), FileList)
             data.Close()
             data = Nothing
             deserializer = Nothing
@@ -172,9 +164,9 @@ Public Class FileList : Implements ICollection
         End Get
     End Property
 
-    Function Add(ByVal newDeviceSettings As FileListClass) As Integer
+    Function Add(ByVal newFile As FileListClass) As Integer
 
-        m_fileList.Add(newDeviceSettings)
+        m_fileList.Add(newFile)
         Return m_fileList.Count
 
     End Function
