@@ -26,11 +26,9 @@ namespace Up2date4
                 webRes = webReq.GetResponse();
                 using (StreamReader readStream = new StreamReader(webRes.GetResponseStream()))
                 {
-                    FileList filelist;
-                    filelist = LoadFileFromStream(readStream);
+                    returnValue = LoadFileFromStream(readStream);
                     readStream.Close();
                     webRes.Close();
-                    returnValue = filelist;
                 }
 
             }
@@ -139,13 +137,11 @@ namespace Up2date4
             FileList returnValue = null;
             try
             {
-                FileList filelist = new FileList();
                 XmlSerializer xmlread = new XmlSerializer(typeof(FileList));
 
-                filelist = (FileList)xmlread.Deserialize(data);
+                returnValue = (FileList)xmlread.Deserialize(data);
                 data.Close();
                 data = null;
-                returnValue = filelist;
 
             }
             catch (Exception ex)
@@ -171,33 +167,33 @@ namespace Up2date4
     public class FileList : ICollection
     {
         public string CreationDate;
-        public System.Collections.ArrayList a;
+        public System.Collections.ArrayList m_fileList;
 
         public FileList()
         {
-            a = new System.Collections.ArrayList();
+            m_fileList = new System.Collections.ArrayList();
         }
 
         public FileListClass this[int index]
         {
-            get { return (FileListClass)a[index]; }
+            get { return (FileListClass)m_fileList[index]; }
         }
 
-        public int Add(FileListClass newDeviceSettings)
+        public int Add(FileListClass newFile)
         {
-            a.Add(newDeviceSettings);
-            return (a.Count);
+            m_fileList.Add(newFile);
+            return (m_fileList.Count);
         }
 
 
         public void CopyTo(Array array, int index)
         {
-            a.CopyTo(array, index);
+            m_fileList.CopyTo(array, index);
         }
 
         public int Count
         {
-            get { return (a.Count); }
+            get { return (m_fileList.Count); }
         }
 
         public bool IsSynchronized
@@ -212,7 +208,7 @@ namespace Up2date4
 
         public System.Collections.IEnumerator GetEnumerator()
         {
-            return a.GetEnumerator();
+            return m_fileList.GetEnumerator();
         }
 
     }

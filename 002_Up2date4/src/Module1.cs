@@ -1,5 +1,4 @@
 using System;
-using Up2date4;
 using System.Diagnostics;
 using System.Security.Cryptography;
 using System.Xml.Serialization;
@@ -113,12 +112,11 @@ namespace Up2date4
                 {
                     MD5CryptoServiceProvider md5 = new MD5CryptoServiceProvider();
                     md5.ComputeHash(fs);
-                    string returnValue2 = "";
+                    returnValue = "";
                     for (int i = 0; i <= md5.Hash.Length - 1; i++)
                     {
-                        returnValue2 += Conversion.Hex(md5.Hash[i]);
+                        returnValue += Conversion.Hex(md5.Hash[i]);
                     }
-                    returnValue = returnValue2;
                 }
             }
             catch (Exception ex)

@@ -25,7 +25,7 @@ namespace Up2date4
             try
             {
                 ServiceController serviceobj = getServiceByName(ServiceController.GetServices(), ServiceName);
-                if (!(serviceobj == null))
+                if (serviceobj != null)
                 {
                     if (serviceobj.CanStop & serviceobj.Status == ServiceControllerStatus.Running)
                     {
