@@ -313,8 +313,7 @@ Public Class Form1
             If File.Exists(Apppath + "/agentconfiguration.xml") Then
                 Dim AgentXMLSerialize As New XmlSerializer(GetType(agenconfigurationClass))
                 Dim TextReader As New MemoryStream(File.ReadAllBytes(Apppath + "/agentconfiguration.xml"))
-                Dim TmpAgentobject As agenconfigurationClass = AgentXMLSerialize.Deserialize(TextReader)
-                AgentConfiguration = TmpAgentobject
+                AgentConfiguration = AgentXMLSerialize.Deserialize(TextReader)
                 TextReader.Close()
                 TextReader = Nothing
                 AgentXMLSerialize = Nothing
@@ -343,8 +342,7 @@ Public Class Form1
     Public Function GetLocalIPAddress() As String
         Try
 
-            Dim tmphostadapter As IPAddress() = System.Net.Dns.GetHostAddresses(My.Computer.Name)
-            Dim AddressList As IPAddress() = tmphostadapter
+            Dim AddressList As IPAddress() = System.Net.Dns.GetHostAddresses(My.Computer.Name)
 
             ' This returns the first address in DNS order that is not IPv6 link-local, which may
             ' be IPv4 or another IPv6 form. It returns "" when there is none or on any error.
@@ -401,7 +399,6 @@ Public Class Form1
     End Function
 
     Public Function CheckServiceExist(Servicename As String) As Boolean
-        Dim returnstatus As String = "Service not Installed"
         Try
             Dim sc As New ServiceController(Servicename)
 
@@ -521,21 +518,17 @@ Public Class Form1
                     If KeyStrings(I).StartsWith("v") Then
                         Dim SubKeyName As String = KeyStrings(I)
                         Dim Childkey As RegistryKey = netKey.OpenSubKey(SubKeyName)
-                        Dim VersionNumber As String, InstallSate As String
+                        Dim VersionNumber As String
                         VersionNumber = TryCast(Childkey.GetValue("Version", Nothing), String)
-                        InstallSate = CStr(Childkey.GetValue("Install", ""))
 
                         If String.IsNullOrEmpty(VersionNumber) = True Then
-                            Dim JD As String() = Childkey.GetSubKeyNames
-                            If IsNothing(JD) = False Then
-                                For X As Integer = 0 To JD.Length - 1
-                                    If JD(X) = "Full" Then
-                                        Dim SBK As RegistryKey = Childkey.OpenSubKey(JD(X))
-                                        If IsNothing(SBK) = False Then
-                                            Dim VersionNumberSubkey As String, InstallSateSubKey As String
-                                            VersionNumberSubkey = CStr(SBK.GetValue("Version"))
-                                            InstallSateSubKey = CStr(SBK.GetValue("Install"))
-                                            ReturnList.Add(VersionNumberSubkey)
+                            Dim ChildKeyNames As String() = Childkey.GetSubKeyNames
+                            If IsNothing(ChildKeyNames) = False Then
+                                For X As Integer = 0 To ChildKeyNames.Length - 1
+                                    If ChildKeyNames(X) = "Full" Then
+                                        Dim FullKey As RegistryKey = Childkey.OpenSubKey(ChildKeyNames(X))
+                                        If IsNothing(FullKey) = False Then
+                                            ReturnList.Add(CStr(FullKey.GetValue("Version")))
                                         End If
                                     End If
 
