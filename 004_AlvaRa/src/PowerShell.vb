@@ -182,11 +182,11 @@ Module PowerShell
 				Next
 			End If
 
-			For Each z In PowershellData
+			For Each psobj In PowershellData
 				Dim row As DataRow = data.Tables(0).NewRow()
 
-				If Not IsNothing(z) Then
-					For Each item In z.Properties
+				If Not IsNothing(psobj) Then
+					For Each item In psobj.Properties
 						Try
 							row(item.Name) = item.Value
 						Catch ex As Exception

@@ -103,11 +103,8 @@ Public Module WMI
     Public Sub InitServiceTimer()
         Try
 
-            Dim TS As TimeSpan
             ' The service check runs every 5 minutes (300,000 ms), first after 30 seconds.
-            TS = New TimeSpan(0, 5, 0)
-            Dim tmpinterval As Long = CLng(TS.TotalMilliseconds)
-            ServiceCheckTimer = New System.Threading.Timer(AddressOf CheckServicesNotRunning, Nothing, 30000, tmpinterval)
+            ServiceCheckTimer = New System.Threading.Timer(AddressOf CheckServicesNotRunning, Nothing, 30000, CLng(New TimeSpan(0, 5, 0).TotalMilliseconds))
             mdConfig.DebugEventlog.WriteEntry("InitServiceTimer Success", EventLogEntryType.Information, EventLogID.Information)
         Catch ex As Exception
             mdConfig.DebugEventlog.WriteEntry("Error in InitLocalWMIInstance " + ex.Message, EventLogEntryType.Error, EventLogID.WMI_Service_Init)
@@ -117,11 +114,8 @@ Public Module WMI
     Public Sub InitMonitorTimer()
         Try
 
-            Dim TS As TimeSpan
             ' The monitor pass runs every 5 minutes (300,000 ms), first after 30 seconds.
-            TS = New TimeSpan(0, 5, 0)
-            Dim tmpinterval As Long = CLng(TS.TotalMilliseconds)
-            Monitorchecktimer = New System.Threading.Timer(AddressOf CheckMonitors, Nothing, 30000, tmpinterval)
+            Monitorchecktimer = New System.Threading.Timer(AddressOf CheckMonitors, Nothing, 30000, CLng(New TimeSpan(0, 5, 0).TotalMilliseconds))
             mdConfig.DebugEventlog.WriteEntry("InitMonitorTimer Success", EventLogEntryType.Information, EventLogID.Information)
         Catch ex As Exception
             mdConfig.DebugEventlog.WriteEntry("Error in InitMonitorTimer " + ex.Message, EventLogEntryType.Error, EventLogID.WMI_Monitor_Init)
@@ -141,10 +135,10 @@ Public Module WMI
             ' The timer is not paused in the connected branch, so a call slower than
             ' reconnectTimerInterval can overlap the next tick.
             If wcfClient.AgentConnected = False Then
-                ' Stops the timer, since -1 is Timeout.Infinite for both due time and period, so
-                ' the next tick cannot re-enter a slow discovery or connect. The connect outcomes
+                ' Stops the timer, Timeout.Infinite for both due time and period, so the next
+                ' tick cannot re-enter a slow discovery or connect. The connect outcomes
                 ' below, and a failure caught at the end, re-arm it with Change(10000, reconnectTimerInterval).
-                reconnectTimer.Change(-1, -1)
+                reconnectTimer.Change(Threading.Timeout.Infinite, Threading.Timeout.Infinite)
                 ' Discovery runs only while ManagementServer is empty. Once a name resolves it is
                 ' stored in the configuration and reused on later ticks. If nothing resolves it is
                 ' set back to "", and discovery repeats on the next tick.
@@ -361,11 +355,6 @@ Public Module WMI
                 End If
             End If
 
-            If lcl_memTotal = 0 And lcl_memUsed = 0 Then
-            Else
-
-            End If
-
             mgr.AgentPerfCPU(mdConfig.AgentConfiguration.DeviceID, mdConfig.AgentConfiguration.AgentIP, statTimeUTC, CInt(lcl_cpuUsed))
             ' The last argument is free memory, computed as total minus used. Example: 8,000,000
             ' total and 2,000,000 free send 6,000,000 used and 2,000,000 free. While WMI is
@@ -400,7 +389,7 @@ Public Module WMI
         Try
             ' With CollectMonitors off, the whole pass is skipped, uptime and interfaces included.
             If mdConfig.AgentConfiguration.CollectMonitors = False Then Exit Sub
-            Dim CPU_MemCollectionPerfomance As Stopwatch
+            Dim MonitorCollectionPerformance As Stopwatch
             aTimer.Start()
             If wcfClient.AgentConnected = True Then
                 Monitordata = wcfClient.nsClient.Agent_getAllLoadedMonitors(mdConfig.AgentConfiguration.DeviceID, mdConfig.AgentConfiguration.AgentIP)
@@ -415,8 +404,8 @@ Public Module WMI
                 ' One timestamp is used for the whole pass, so every sample from one cycle carries
                 ' the same time.
                 Dim statTimeUTC As Long = mdConfig.DateTimeToUtc(Date.Now)
-                CPU_MemCollectionPerfomance = New Stopwatch
-                CPU_MemCollectionPerfomance.Start()
+                MonitorCollectionPerformance = New Stopwatch
+                MonitorCollectionPerformance.Start()
 
 
                 ' Monitors run one after another on the timer thread, so a slow one delays the
@@ -517,7 +506,7 @@ Public Module WMI
                     End If
 
                 Next
-                CPU_MemCollectionPerfomance.Stop()
+                MonitorCollectionPerformance.Stop()
 
             End If
             aTimer.Stop()
@@ -681,12 +670,12 @@ Public Module WMI
                             ' More than 999 MB free switches the text to GB. Example:
                             ' 5,368,709,120 free gives 5,120 MB, shown as "5.00 GB".
                             If Freespace / 1024 / 1024 > 999 Then
-                                Dim newvar As Double = Freespace / 1024 / 1024 / 1024
-                                snmpconf.LastTextValue = "Used " & FreePercent & "% - Free " & newvar.ToString("0.00") & " GB of " & FGGeneral.mdSyslogFunctions.CalcBytesShortSizeDescr(Totalspace)
+                                Dim FreeGB As Double = Freespace / 1024 / 1024 / 1024
+                                snmpconf.LastTextValue = "Used " & FreePercent & "% - Free " & FreeGB.ToString("0.00") & " GB of " & FGGeneral.mdSyslogFunctions.CalcBytesShortSizeDescr(Totalspace)
                                 snmpconf.LastValue = FreePercent
                             Else
-                                Dim newvar As Double = Freespace / 1024 / 1024
-                                snmpconf.LastTextValue = "Used " & FreePercent & "% - Free " & newvar.ToString("0.00") & " MB of " & FGGeneral.mdSyslogFunctions.CalcBytesShortSizeDescr(Totalspace)
+                                Dim FreeMB As Double = Freespace / 1024 / 1024
+                                snmpconf.LastTextValue = "Used " & FreePercent & "% - Free " & FreeMB.ToString("0.00") & " MB of " & FGGeneral.mdSyslogFunctions.CalcBytesShortSizeDescr(Totalspace)
                                 snmpconf.LastValue = FreePercent
                             End If
                         Catch ex As Exception
@@ -872,8 +861,8 @@ Public Module WMI
     End Sub
 
     Public Sub MonitorWMI_FileCount(ByVal snmpconf As FGGeneral.SNMPMonitorConfiguration, ByVal StatTime As Long)
-        Dim ProcessCount As Integer = 0
-        Dim b_WQL As Boolean
+        Dim FileCount As Integer = 0
+        Dim IncludeSubfolders As Boolean
         Try
             snmpconf.MonitorUTCTime = StatTime
             If IsNothing(WMIInstance) = True Then
@@ -892,29 +881,29 @@ Public Module WMI
                     ' uppercase "TRUE" sets the flag. "TRUE,x" gives True; "true,x" or an empty
                     ' WQL gives False.
                     If Split(snmpconf.WQL, ",")(0) = "TRUE" Then
-                        b_WQL = True
+                        IncludeSubfolders = True
                     Else
-                        b_WQL = False
+                        IncludeSubfolders = False
                     End If
                 End If
-                ProcessCount = WMIInstance.WMIgetFileCount(snmpconf.OID, b_WQL)
+                FileCount = WMIInstance.WMIgetFileCount(snmpconf.OID, IncludeSubfolders)
                 ' A value of -1 means no data and is reported with 100. Any other negative count
                 ' sends nothing and leaves the status as it was.
-                If ProcessCount >= 0 Then
+                If FileCount >= 0 Then
                     Try
                         ' The FILECOUNT bucket is created once per monitor and updated in place on
                         ' later runs, so the key must stay the same. A failure here is ignored and
                         ' the sample is still sent.
                         Dim dbu As FGGeneral.DataBucket = FGGeneral.mdSyslogFunctions.DataBucketKeyExist(snmpconf.DataBuckets, "FILECOUNT")
                         If IsNothing(dbu) = False Then
-                            dbu.Val = ProcessCount
+                            dbu.Val = FileCount
                             dbu.DateTimeUTC = StatTime
                         Else
                             Dim newbu As New FGGeneral.DataBucket
                             newbu.Key = "FILECOUNT"
                             newbu.Description = "Total File Count - " & snmpconf.OID
                             newbu.MonType = FGGeneral.MonitorType.FG_ProcessCount
-                            newbu.Val = ProcessCount
+                            newbu.Val = FileCount
                             newbu.DateTimeUTC = StatTime
                             newbu.Legend = "Nr"
                             snmpconf.DataBuckets.Add(newbu)
@@ -925,17 +914,17 @@ Public Module WMI
 
                     snmpconf.Status = FGGeneral.MonitorStatus.OK
                     snmpconf.StatusText = "OK"
-                    snmpconf.LastValue = ProcessCount.ToString
-                    snmpconf.LastTextValue = ProcessCount.ToString
+                    snmpconf.LastValue = FileCount.ToString
+                    snmpconf.LastTextValue = FileCount.ToString
                     If wcfClient.AgentConnected = True Then
                         wcfClient.nsClient.Agent_AddMonitorData2(StatTime, mdConfig.AgentConfiguration.DeviceID, FGGeneral.mdSyslogFunctions.INET_ATON(mdConfig.AgentConfiguration.AgentIP), snmpconf, snmpconf.LastValue, snmpconf.LastTextValue, 0, snmpconf.ResponseTime)
                     End If
                 Else
-                    If ProcessCount = -1 Then
+                    If FileCount = -1 Then
                         snmpconf.Status = FGGeneral.MonitorStatus.Offline
                         snmpconf.StatusText = "No data retrieved"
                         If wcfClient.AgentConnected = True Then
-                            wcfClient.nsClient.Agent_AddMonitorData2(StatTime, mdConfig.AgentConfiguration.DeviceID, FGGeneral.mdSyslogFunctions.INET_ATON(mdConfig.AgentConfiguration.AgentIP), snmpconf, ProcessCount, ProcessCount.ToString, 100, 0)
+                            wcfClient.nsClient.Agent_AddMonitorData2(StatTime, mdConfig.AgentConfiguration.DeviceID, FGGeneral.mdSyslogFunctions.INET_ATON(mdConfig.AgentConfiguration.AgentIP), snmpconf, FileCount, FileCount.ToString, 100, 0)
                         End If
                     End If
                 End If
@@ -943,7 +932,7 @@ Public Module WMI
                 snmpconf.Status = FGGeneral.MonitorStatus.Offline
                 snmpconf.StatusText = WMIInstance.LoginStatus
                 If wcfClient.AgentConnected = True Then
-                    wcfClient.nsClient.Agent_AddMonitorData2(StatTime, mdConfig.AgentConfiguration.DeviceID, FGGeneral.mdSyslogFunctions.INET_ATON(mdConfig.AgentConfiguration.AgentIP), snmpconf, ProcessCount, ProcessCount.ToString, 100, 0)
+                    wcfClient.nsClient.Agent_AddMonitorData2(StatTime, mdConfig.AgentConfiguration.DeviceID, FGGeneral.mdSyslogFunctions.INET_ATON(mdConfig.AgentConfiguration.AgentIP), snmpconf, FileCount, FileCount.ToString, 100, 0)
                 End If
             End If
         Catch ex As ServiceModel.FaultException
@@ -1081,9 +1070,9 @@ Public Module WMI
                     ' The process runs outside this pass, and its result arrives in
                     ' CommandLineMonitorOutputHandler rather than here. The class receives 30000,
                     ' the monitor and this pass's StatTime.
-                    Dim een As New CommandLineMonitorClass(snmpconf.OID, 30000, snmpconf, StatTime)
-                    AddHandler een.CommandLineOutput, AddressOf CommandLineMonitorOutputHandler
-                    een.StartProcess()
+                    Dim CommandLineMonitor As New CommandLineMonitorClass(snmpconf.OID, 30000, snmpconf, StatTime)
+                    AddHandler CommandLineMonitor.CommandLineOutput, AddressOf CommandLineMonitorOutputHandler
+                    CommandLineMonitor.StartProcess()
                 End If
             End If
         Catch ex As Exception
@@ -1133,7 +1122,6 @@ Public Module WMI
 
     Public Sub MonitorPowershell_WindowsDHCP(ByVal snmpconf As FGGeneral.SNMPMonitorConfiguration, ByVal StatTime As Long)
 
-        Dim statTimeUTC As Long = mdConfig.DateToUtc(Date.Now.Month, Date.Now.Day, Date.Now.ToLongTimeString, Date.Now.Year)
         Dim DHCPStatus As FGGeneral.SNMP_Data
 
         Dim UsedAddress As Long
@@ -1257,7 +1245,6 @@ Public Module WMI
 
     Public Sub MonitorPowershell_WindowsDHCPFailoverStatus(ByVal snmpconf As FGGeneral.SNMPMonitorConfiguration, ByVal StatTime As Long)
 
-        Dim statTimeUTC As Long = mdConfig.DateToUtc(Date.Now.Month, Date.Now.Day, Date.Now.ToLongTimeString, Date.Now.Year)
         Dim DHCPStatus As FGGeneral.SNMP_Data
 
         Dim ServerStatus As String
@@ -1447,12 +1434,12 @@ Public Module WMI
                 ' The GB or MB choice is made on Memoryused, while the number printed is
                 ' FreeMemory divided by the chosen unit.
                 If Memoryused / 1024 / 1024 > 999 Then
-                    Dim newvar As Double = FreeMemory / 1024 / 1024 / 1024
-                    snmpconf.LastTextValue = "Used " & MemUsagePercent & "% - Free " & newvar.ToString("0.00") & " GB of " & FGGeneral.mdSyslogFunctions.CalcBytesShortSizeDescr(TotalMemory)
+                    Dim FreeGB As Double = FreeMemory / 1024 / 1024 / 1024
+                    snmpconf.LastTextValue = "Used " & MemUsagePercent & "% - Free " & FreeGB.ToString("0.00") & " GB of " & FGGeneral.mdSyslogFunctions.CalcBytesShortSizeDescr(TotalMemory)
                     snmpconf.LastValue = MemUsagePercent
                 Else
-                    Dim newvar As Double = FreeMemory / 1024 / 1024
-                    snmpconf.LastTextValue = "Used " & MemUsagePercent & "% - Free " & newvar.ToString("0.00") & " MB of " & FGGeneral.mdSyslogFunctions.CalcBytesShortSizeDescr(TotalMemory)
+                    Dim FreeMB As Double = FreeMemory / 1024 / 1024
+                    snmpconf.LastTextValue = "Used " & MemUsagePercent & "% - Free " & FreeMB.ToString("0.00") & " MB of " & FGGeneral.mdSyslogFunctions.CalcBytesShortSizeDescr(TotalMemory)
                     snmpconf.LastValue = MemUsagePercent
                 End If
             Catch ex As Exception
@@ -1531,12 +1518,12 @@ Public Module WMI
             Try
 
                 If Memoryused / 1024 / 1024 > 999 Then
-                    Dim newvar As Double = FreeMemory / 1024 / 1024 / 1024
-                    snmpconf.LastTextValue = "Used " & MemUsagePercent & "% - Free " & newvar.ToString("0.00") & " GB of " & FGGeneral.mdSyslogFunctions.CalcBytesShortSizeDescr(TotalMemory)
+                    Dim FreeGB As Double = FreeMemory / 1024 / 1024 / 1024
+                    snmpconf.LastTextValue = "Used " & MemUsagePercent & "% - Free " & FreeGB.ToString("0.00") & " GB of " & FGGeneral.mdSyslogFunctions.CalcBytesShortSizeDescr(TotalMemory)
                     snmpconf.LastValue = MemUsagePercent
                 Else
-                    Dim newvar As Double = FreeMemory / 1024 / 1024
-                    snmpconf.LastTextValue = "Used " & MemUsagePercent & "% - Free " & newvar.ToString("0.00") & " MB of " & FGGeneral.mdSyslogFunctions.CalcBytesShortSizeDescr(TotalMemory)
+                    Dim FreeMB As Double = FreeMemory / 1024 / 1024
+                    snmpconf.LastTextValue = "Used " & MemUsagePercent & "% - Free " & FreeMB.ToString("0.00") & " MB of " & FGGeneral.mdSyslogFunctions.CalcBytesShortSizeDescr(TotalMemory)
                     snmpconf.LastValue = MemUsagePercent
                 End If
             Catch ex As Exception
@@ -1650,8 +1637,6 @@ Public Module WMI
 
         Try
 
-            If IsNothing(WMIInstance) = True Then
-            End If
             ' A Nothing WMIInstance throws here and is logged by the general Catch.
             If WMIInstance.IsConnected = False Then
                 If WMIInstance.WMIConnect() = True Then
@@ -1742,10 +1727,10 @@ Public Module WMI
                 Dim tmpProcessStatus As String = Monitor.OldCounterStrValue
 
                 ' State machine on the last state text kept in OldCounterStrValue: "Stopped",
-                ' "Running", "Restarted" or unset. Status 1 goes with the "Avail = 100%" paths and
-                ' 2 with the "Loss = 100%" paths. Any other stored text matches no Case and is
-                ' left alone. Only the Monitor object changes; nothing is sent to the server from
-                ' this handler.
+                ' "Running", "Restarted" or unset. Status OK goes with the "Avail = 100%" paths
+                ' and Offline with the "Loss = 100%" paths. Any other stored text matches no Case
+                ' and is left alone. Only the Monitor object changes; nothing is sent to the server
+                ' from this handler.
                 Select Case tmpProcessStatus
                     Case "Stopped"
                         ' From "Stopped", only RUNNING, RESTARTED and STARTED count as up, and
@@ -1754,12 +1739,12 @@ Public Module WMI
                         Select Case EventType
                             Case "PROCESS_RUNNING", "PROCESS_RESTARTED", "PROCESS_STARTED"
                                 Console.WriteLine("Process Started - Avail = 100 %/" + "Loss = 0%" + " -> Raiseevent")
-                                Monitor.Status = 1
+                                Monitor.Status = FGGeneral.MonitorStatus.OK
                                 Monitor.OldCounterStrValue = "Running"
 
                             Case Else
                                 Console.WriteLine("Process Still Stopped - Avail = 0%/" + "Loss = 100%")
-                                Monitor.Status = 2
+                                Monitor.Status = FGGeneral.MonitorStatus.Offline
                                 Monitor.OldCounterStrValue = "Stopped"
 
                         End Select
@@ -1770,16 +1755,16 @@ Public Module WMI
 
                             Case "PROCESS_STOPPED"
                                 Console.WriteLine("Process Stopped '" + " Avail = 0%" + "/Loss = 100% -> Raiseevent ")
-                                Monitor.Status = 2
+                                Monitor.Status = FGGeneral.MonitorStatus.Offline
                                 Monitor.OldCounterStrValue = "Stopped"
 
                             Case "PROCESS_RESTARTED"
                                 Console.WriteLine("Process Running - Avail = 100%/Loss = 0%")
-                                Monitor.Status = 1
+                                Monitor.Status = FGGeneral.MonitorStatus.OK
                                 Monitor.OldCounterStrValue = "Restarted"
                             Case Else
                                 Console.WriteLine("Process Running - Avail = 100%/Loss = 0%")
-                                Monitor.Status = 1
+                                Monitor.Status = FGGeneral.MonitorStatus.OK
                                 Monitor.OldCounterStrValue = "Running"
 
                         End Select
@@ -1787,17 +1772,17 @@ Public Module WMI
                         Select Case EventType
                             Case "PROCESS_STOPPED"
                                 Console.WriteLine("Process Stopped '" + " Avail = 0%" + "/Loss = 100% -> Raiseevent ")
-                                Monitor.Status = 2
+                                Monitor.Status = FGGeneral.MonitorStatus.Offline
                                 Monitor.OldCounterStrValue = "Stopped"
 
                             Case "PROCESS_RESTARTED"
                                 Console.WriteLine("Process Running - Avail = 100%/Loss = 0%")
-                                Monitor.Status = 1
+                                Monitor.Status = FGGeneral.MonitorStatus.OK
                                 Monitor.OldCounterStrValue = "Restarted"
 
                             Case Else
                                 Console.WriteLine("Process Running - Avail = 100%/Loss = 0%")
-                                Monitor.Status = 1
+                                Monitor.Status = FGGeneral.MonitorStatus.OK
                                 Monitor.OldCounterStrValue = "Running"
 
                         End Select
@@ -1821,23 +1806,23 @@ Public Module WMI
                         End Select
                         If EventType = "PROCESS_STOPPED" Then
                             Console.WriteLine("First Time Process Stopped '" + " Avail = 0%" + "/" + "Loss = 100%")
-                            Monitor.Status = 2
+                            Monitor.Status = FGGeneral.MonitorStatus.Offline
                             Monitor.OldCounterStrValue = "Stopped"
                         ElseIf EventType = "PROCESS_RUNNING" Then
                             Console.WriteLine("First Time Process Running - Avail = 100%/Loss = 0%")
-                            Monitor.Status = 1
+                            Monitor.Status = FGGeneral.MonitorStatus.OK
                             Monitor.OldCounterStrValue = "Running"
                         ElseIf EventType = "PROCESS_STARTED" Then
                             Console.WriteLine("First Time Process Running - Avail = 100%/Loss = 0%")
-                            Monitor.Status = 1
+                            Monitor.Status = FGGeneral.MonitorStatus.OK
                             Monitor.OldCounterStrValue = "Running"
                         ElseIf EventType = "PROCESS_RESTARTED" Then
                             Console.WriteLine("First Time Process Running - Avail = 100%/Loss = 0%")
-                            Monitor.Status = 1
+                            Monitor.Status = FGGeneral.MonitorStatus.OK
                             Monitor.OldCounterStrValue = "Restarted"
                         ElseIf EventType = "PROCESS_NOTRUNNING" Then
                             Console.WriteLine("First Time Process Stopped '" + " Avail = 0%" + "/" + "Loss = 100%")
-                            Monitor.Status = 2
+                            Monitor.Status = FGGeneral.MonitorStatus.Offline
                             Monitor.OldCounterStrValue = "Stopped"
                         End If
                 End Select
@@ -2148,7 +2133,7 @@ Public Module WMI
                     OldProcessData.RunFirstTime = True
                     ' The stored process ID is replaced only when both IDs are positive and
                     ' differ. The CPUTime baseline is left as it is.
-                    If CType(ProcessData.ProcessID, Double) > 0 And CType(OldProcessData.ProcessID, Double) > 0 Then
+                    If ProcessData.ProcessID > 0 And OldProcessData.ProcessID > 0 Then
                         If ProcessData.ProcessID = OldProcessData.ProcessID Then
                         Else
                             OldProcessData.ProcessID = ProcessData.ProcessID

@@ -63,17 +63,11 @@ Module mdWindowsInformation
                     ' version keys.
                     If subKeys(i).StartsWith("v") Then
 
-                        Dim slubVersionField As String = subKeys(i)
+                        Dim VersionKeyName As String = subKeys(i)
 
-                        Dim VersionKey As RegistryKey = RegKey.OpenSubKey(slubVersionField)
+                        Dim VersionKey As RegistryKey = RegKey.OpenSubKey(VersionKeyName)
 
-                        Dim VersionNumber, RootInstallDir As String
-
-                        Dim RegKeyValueVersion As Object = VersionKey.GetValue("Version", Nothing)
-                        VersionNumber = TryCast(RegKeyValueVersion, String)
-
-                        Dim RegKeyValueInstall As Object = VersionKey.GetValue("Install", "")
-                        RootInstallDir = RegKeyValueInstall
+                        Dim VersionNumber As String = TryCast(VersionKey.GetValue("Version", Nothing), String)
 
                         ' A version key with no Version value adds only the Version of its "Full"
                         ' subkey. Any other subkeys are ignored.
@@ -92,17 +86,9 @@ Module mdWindowsInformation
 
                                         If Not IsNothing(SubKeyFull) Then
 
-                                            Dim RegVersionNoField As String
-
                                             ' GetValue gives Nothing when Version is missing, and
                                             ' that Nothing is still added to the list.
-                                            RegVersionNoField = SubKeyFull.GetValue("Version")
-
-                                            Dim Objinstall As String
-
-                                            Objinstall = SubKeyFull.GetValue("Install")
-
-                                            DotNetFrameWorkList.Add(RegVersionNoField)
+                                            DotNetFrameWorkList.Add(SubKeyFull.GetValue("Version"))
                                             SubKeyFull.Close()
 
                                         End If
