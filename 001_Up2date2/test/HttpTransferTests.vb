@@ -1,4 +1,4 @@
-' U2-1 and U2-2: HTTP_Transferclass against an update folder served on 127.0.0.1, files landing in a temp working folder.
+' HTTP_Transferclass against an update folder served on 127.0.0.1, files landing in a temp working folder.
 Public Class HttpTransferTests
     Implements IDisposable
 

@@ -24,7 +24,7 @@ namespace Up2date4.Tests
         public static void Main() { Run(new Agent { ServiceName = "NSWinAgent" }); }
     }
 
-    // U4-1: Up2date4's Main in an agent folder whose AgentUpdateURL is an update folder served on 127.0.0.1.
+    // Up2date4's Main in an agent folder whose AgentUpdateURL is an update folder served on 127.0.0.1.
     public class Up2date4Tests : IDisposable
     {
         readonly string work = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());

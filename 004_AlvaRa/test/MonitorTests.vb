@@ -1,5 +1,5 @@
 ''' <summary>
-''' Monitor pass (A-3) for the network, command line and DHCP monitors: WMI.CheckMonitors runs the
+''' Monitor pass for the network, command line and DHCP monitors: WMI.CheckMonitors runs the
 ''' monitors the recording server gives out, and the tests read what the server was sent.
 ''' </summary>
 Public Class MonitorTests
